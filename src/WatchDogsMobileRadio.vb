@@ -9,7 +9,7 @@ Public Class WatchDogsMobileRadio
     Dim scriptCommandLine As String = "wdradio"
     Dim sGUI As String = "697cce2f-bb6c-46e8-bfde-c1ecd09943c1"
 
-    Dim scriptFilesFolder As String = "Watch Dogs Mobile Radio files"
+    Dim scriptFilesFolder As String = ".\scripts\Watch Dogs Mobile Radio files"
 
     Dim bModOK As Boolean = False
     Private Shared TRandom As Random
@@ -113,8 +113,6 @@ Public Class WatchDogsMobileRadio
             TRandom = New Random(Now.Millisecond)
             Wait(100 + TRandom.Next(10, 100))
             SomeNativeCalls.getMyHash()
-
-            scriptFilesFolder = ".\scripts\" & scriptFilesFolder
 
             Try
                 If Not IO.Directory.Exists(scriptFilesFolder) Then
@@ -336,7 +334,7 @@ Public Class WatchDogsMobileRadio
 
     Dim MRadioFont As GTA.Font
 
-    Private Sub keyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles Me.KeyDown
+    Private Sub keyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles MyBase.KeyDown
         If Not bModOK OrElse Not bModLoaded Then Return
 
         fakeKeyDown(e.Key)
@@ -560,7 +558,7 @@ Public Class WatchDogsMobileRadio
         End If
     End Sub
 
-    Private Sub keyUp(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles Me.KeyUp
+    Private Sub keyUp(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles MyBase.KeyUp
         If Not bModOK OrElse Not bModLoaded Then Return
 
     End Sub
