@@ -122,7 +122,7 @@ Public Class SomeNativeCalls
         Private queue As New Queue(Of KeyValuePair(Of String, Integer))
         Private timerShowing As Date = Now
 
-        Public Sub Display(sMsg As String, Optional ByVal time As Integer = 3000)
+        Public Sub Display(sMsg As String, time As Integer)
             queue.Enqueue(New KeyValuePair(Of String, Integer)(sMsg, time))
             showNext()
         End Sub

@@ -24,21 +24,16 @@ Namespace GTA
     End Class
 
     Public Class Texture
-        Public ReadOnly Data As Byte()
         Sub New(bytes As Byte())
-            Data = bytes
         End Sub
     End Class
 
     Public Enum FontScaling
-        Pixel
         FontSize
     End Enum
 
     Public Class Font
-        Public ReadOnly Size As Single
-        Sub New(fSize As Single, scaling As FontScaling)
-            Size = fSize
+        Sub New(size As Single, scaling As FontScaling)
         End Sub
     End Class
 
