@@ -90,11 +90,8 @@ Public Class Menuz
         g.DrawText(title, x, y, Color.Orange, menuFont)
         For i As Integer = 0 To items.Count - 1
             y += lineHeight
-            If i = selected Then
-                g.DrawText("> " & items(i).text & items(i).descriptionAdd, x, y, Color.White, menuFont)
-            Else
-                g.DrawText("  " & items(i).text & items(i).descriptionAdd, x, y, Color.Gray, menuFont)
-            End If
+            Dim bSelected As Boolean = i = selected
+            g.DrawText(If(bSelected, "> ", "  ") & items(i).text & items(i).descriptionAdd, x, y, If(bSelected, Color.White, Color.Gray), menuFont)
         Next
         For Each s As String In actualItem.description_full
             y += lineHeight

@@ -141,7 +141,7 @@ Public Class SomeNativeCalls
     End Class
 
     ''' <summary>
-    ''' A wav file, loaded at once so a missing or bad file throws here.
+    ''' A wav file, loaded at once so a missing file throws here.
     ''' </summary>
     Public Class NIBSoundPlayer
         Private player As Media.SoundPlayer
