@@ -106,8 +106,8 @@ Public Class WatchDogsMobileRadio
     Dim radioTickSound As SomeNativeCalls.NIBSoundPlayer
 
     Private Sub loadMod()
-        ' Loading waits at least 300 ms after construction. bModLoaded is set only at the end, so
-        ' an early return leaves this check to run again on later ticks.
+        ' Loading waits at least 300 ms after construction and runs once: a refused session sets
+        ' bModLoaded too, and bModOK then keeps the mod idle.
         If Not bModLoaded AndAlso Now.Subtract(timerLoadMod).TotalMilliseconds > 300 Then
 
             TRandom = New Random(Now.Millisecond)
@@ -136,6 +136,7 @@ Public Class WatchDogsMobileRadio
             If Not bModOK Then
                 msg(myNative.getScriptName & ": You can't use this script in this kind of MP mode, only in party mode.", 3000)
                 Game.Console.Print(myNative.getScriptName & ": You can't use this script in multiplayer because this is considered cheating.")
+                bModLoaded = True
 
                 Return
             End If
@@ -694,9 +695,11 @@ Public Class WatchDogsMobileRadio
     End Sub
 
     Private Sub GraphicsEventHandler(ByVal sender As Object, ByVal e As GTA.GraphicsEventArgs) Handles Me.PerFrameDrawing
-        ' The menu and display objects exist only after loading, so nothing is drawn before then.
+        ' The menu and display objects exist only after loading, so nothing is drawn before then;
+        ' a refused session shows its message alone.
         If bModLoaded Then
             DisplayMessage.Tick(e)
+            If Not bModOK Then Return
 
             mMenu.Tick(e.Graphics)
             radioGE(e.Graphics)

@@ -25,6 +25,7 @@ Public Class JobsTests
         Dim dir As String = newGame()
         Dim output As String = run(dir, "wait 2000;hold R 700;console wdradio;console ?;screen", "--network")
         Assert.Contains("WatchDogsMobileRadio: You can't use this script in multiplayer because this is considered cheating.", output)
+        Assert.Equal(output.IndexOf("considered cheating"), output.LastIndexOf("considered cheating")) ' loaded once, not retried
         Dim screen As String = screens(output)(0)
         Assert.Contains("message WatchDogsMobileRadio: You can't use this script in this kind of MP mode, only in party mode.", screen)
         Assert.Contains("radio off", screen)
