@@ -7,12 +7,12 @@ Public Class WatchDogsMobileRadio
 
     Dim scriptDisplayName As String = "Watch Dogs Mobile Radio"
     Dim scriptCommandLine As String = "wdradio"
-    Dim sGUI As String = "697cce2f-bb6c-46e8-bfde-c1ecd09943c1"
+    Dim sGUID As String = "697cce2f-bb6c-46e8-bfde-c1ecd09943c1"
 
     Dim scriptFilesFolder As String = ".\scripts\Watch Dogs Mobile Radio files"
 
     Dim bModOK As Boolean = False
-    Private Shared TRandom As Random
+    Private Shared myRandom As Random
     Private Shared myNative As SomeNativeCalls
     Private Shared OH As ObjectsHandler
     Private Shared myControl As XControls
@@ -110,8 +110,8 @@ Public Class WatchDogsMobileRadio
         ' bModLoaded too, and bModOK then keeps the mod idle.
         If Not bModLoaded AndAlso Now.Subtract(timerLoadMod).TotalMilliseconds > 300 Then
 
-            TRandom = New Random(Now.Millisecond)
-            Wait(100 + TRandom.Next(10, 100))
+            myRandom = New Random(Now.Millisecond)
+            Wait(100 + myRandom.Next(10, 100))
             SomeNativeCalls.getMyHash()
 
             Try
@@ -129,7 +129,7 @@ Public Class WatchDogsMobileRadio
             ' Only allowed outside a network session, or in party or LAN mode.
             bModOK = Not GTA.Native.[Function].Call(Of Boolean)("IS_NETWORK_SESSION") OrElse GTA.Native.[Function].Call(Of Boolean)("IS_PARTY_MODE") OrElse GTA.Native.[Function].Call(Of Boolean)("IS_IN_LAN_MODE")
 
-            TRandom = New Random(Now.Millisecond)
+            myRandom = New Random(Now.Millisecond)
             myNative = New SomeNativeCalls
             myControl = New XControls
 
@@ -246,7 +246,7 @@ Public Class WatchDogsMobileRadio
     Private Sub waitForModMenuResponse()
         Try
             ' The GUID must be set first because it is sent in the add request.
-            Me.GUID = New Guid(sGUI)
+            Me.GUID = New Guid(sGUID)
 
 
             Dim tWait As Date = Now
@@ -599,22 +599,22 @@ Public Class WatchDogsMobileRadio
             If mMenu.actualItem.name = "MRadioPos" Then
                 ' Moves 10 pixels per tick, or 1 with Ctrl held. Left beats right and top beats
                 ' bottom, but X and Y can move together.
-                Dim fPercent = 10.0
-                If Game.isKeyPressed(Keys.ControlKey) Then fPercent = 1
+                Dim fStep = 10.0
+                If Game.isKeyPressed(Keys.ControlKey) Then fStep = 1
                 If Game.isKeyPressed(hkMoveRadioLeft) Then
-                    MRadioPos.X -= 1.0 * fPercent
+                    MRadioPos.X -= fStep
                     ' The position is written to the settings on every tick the key is held, so it
                     ' survives a reload.
                     myNative.mainSettings.WriteINI("MRadioPos_x", "general", MRadioPos.X)
                 ElseIf Game.isKeyPressed(hkMoveRadioRight) Then
-                    MRadioPos.X += 1.0 * fPercent
+                    MRadioPos.X += fStep
                     myNative.mainSettings.WriteINI("MRadioPos_x", "general", MRadioPos.X)
                 End If
                 If Game.isKeyPressed(hkMoveRadioTop) Then
-                    MRadioPos.Y -= 1.0 * fPercent
+                    MRadioPos.Y -= fStep
                     myNative.mainSettings.WriteINI("MRadioPos_y", "general", MRadioPos.Y)
                 ElseIf Game.isKeyPressed(hkMoveRadioBottom) Then
-                    MRadioPos.Y += 1.0 * fPercent
+                    MRadioPos.Y += fStep
                     myNative.mainSettings.WriteINI("MRadioPos_y", "general", MRadioPos.Y)
                 End If
                 ' Keeps the panel visible while it is being positioned.
