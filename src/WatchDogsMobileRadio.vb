@@ -202,9 +202,8 @@ Public Class WatchDogsMobileRadio
 
             BindScriptCommand("added", AddressOf modMenuAdded)
 
-            Dim s As String
-            s = myNative.mainSettings.settingsGetString("Help", "hotkeys", "http://modhelp.example/2014/04/how-to-customize-keyboard-controls.html", True)
-            s = myNative.mainSettings.settingsGetString("Help", "xbox_buttons", "http://modhelp.example/2014/04/how-to-customize-xbox-controlls.html", True)
+            myNative.mainSettings.settingsGetString("Help", "hotkeys", "http://modhelp.example/2014/04/how-to-customize-keyboard-controls.html", True)
+            myNative.mainSettings.settingsGetString("Help", "xbox_buttons", "http://modhelp.example/2014/04/how-to-customize-xbox-controlls.html", True)
 
             'graphics
             Try
