@@ -16,7 +16,7 @@ Public Class XControls
     Private Shared buttonNames() As String = {"LB", "LT", "RB", "RT", "DPadUp", "DPadDown", "DPadLeft", "DPadRight", "Start", "Back", "X", "Y", "A", "B", "LeftStick", "RightStick"}
 
     Public Function getButtonName(button As Short) As String
-        If button >= 4 AndAlso button <= 19 Then Return buttonNames(button - 4)
+        If button >= BUTTON_BUMPER_LEFT AndAlso button <= BUTTON_STICK_RIGHT Then Return buttonNames(button - BUTTON_BUMPER_LEFT)
         Return button.ToString
     End Function
 
