@@ -1,8 +1,8 @@
-' One test a job of JOBS.md, through the mod as the host stand-in loads and drives it.
+' The mod's jobs, one test each, through the mod as the host stand-in loads and drives it.
 Public Class JobsTests
 
     <Fact>
-    Public Sub J1_LoadWritesDefaultsAndRegistersWithTheModsList()
+    Public Sub LoadWritesDefaultsAndRegistersWithTheModsList()
         Dim dir As String = newGame()
         Directory.Delete(Path.Combine(dir, "scripts", "Watch Dogs Mobile Radio files"), True)
         Dim output As String = run(dir, "wait 1500;console mods")
@@ -21,7 +21,7 @@ Public Class JobsTests
     End Sub
 
     <Fact>
-    Public Sub J2_NetworkSessionIsRefusedAndWritesNothing()
+    Public Sub NetworkSessionIsRefusedAndWritesNothing()
         Dim dir As String = newGame()
         Dim output As String = run(dir, "wait 2000;hold R 700;console wdradio;console ?;screen", "--network")
         Assert.Contains("WatchDogsMobileRadio: You can't use this script in multiplayer because this is considered cheating.", output)
@@ -38,14 +38,14 @@ Public Class JobsTests
     End Sub
 
     <Fact>
-    Public Sub J3_ConsoleHelpAndMenuCommand()
+    Public Sub ConsoleHelpAndMenuCommand()
         Dim output As String = run(newGame(), "wait 1500;console ?;console wdradio;screen")
         Assert.Contains("wdradio - Show Watch Dogs Mobile Radio menu", output)
         Assert.Contains("> Mod enabled: True", screens(output)(0))
     End Sub
 
     <Fact>
-    Public Sub J4_HoldTogglesThePhoneRadio()
+    Public Sub HoldTogglesThePhoneRadio()
         ' On after 0.5 s; a second hold within 2 s, and a 0.7 s one (off needs 1 s), leave it on.
         Dim s() As String = screens(run(newGame(), "wait 2000;hold R 700;screen;hold R 1200;screen;wait 600;hold R 700;screen;hold R 1200;screen"))
         Assert.Contains("radio on CITY_ROCK", s(0))
@@ -59,7 +59,7 @@ Public Class JobsTests
     End Sub
 
     <Fact>
-    Public Sub J5_NextAndPreviousStationWhileTheRadioIsOn()
+    Public Sub NextAndPreviousStationWhileTheRadioIsOn()
         Dim s() As String = screens(run(newGame(), "wait 2000;press Right;screen;hold R 700;press Right;screen;press Left;press Left;screen"))
         Assert.Contains("radio off CITY_ROCK", s(0))
         Assert.DoesNotContain("text ", s(0))
@@ -72,7 +72,7 @@ Public Class JobsTests
     End Sub
 
     <Fact>
-    Public Sub J4_J5_J6_ByPad()
+    Public Sub ToggleStationsAndSkipByPad()
         ' The right bumper clears the character's tasks; in a vehicle the bumpers do nothing.
         Dim s() As String = screens(run(newGame(), "wait 2000;padhold 9 700;pad 6;screen;pad 4;vehicle on;pad 6;screen;pad 19;screen"))
         Assert.Contains("radio on BEAT_FM 201, tasks cleared 1", s(0))
@@ -83,7 +83,7 @@ Public Class JobsTests
     End Sub
 
     <Fact>
-    Public Sub J6_SkipTrack()
+    Public Sub SkipTrack()
         Dim s() As String = screens(run(newGame(), "wait 2000;hold R 700;press NumPad0;screen;press NumPad0;screen"))
         Assert.Contains("radio on CITY_ROCK 102", s(0))
         Assert.Contains("Skip track - Liberty City Rock Radio", s(0))
@@ -92,7 +92,7 @@ Public Class JobsTests
     End Sub
 
     <Fact>
-    Public Sub J7_PanelHidesAfter4sShowsOnTrackChangeAndShiftsLeft()
+    Public Sub PanelHidesAfter4sShowsOnTrackChangeAndShiftsLeft()
         ' Near the right edge the long track name shifts the panel 145.8 px left.
         Dim s() As String = screens(run(newGame("[general]" & vbLf & "MRadioPos_x=1100"), "wait 2000;hold R 700;press NumPad0;screen;wait 4600;screen;wait 4000;screen"))
         Assert.Contains("sprite 954.23 374.4", s(0))
@@ -106,7 +106,7 @@ Public Class JobsTests
     End Sub
 
     <Fact>
-    Public Sub J8_ArtistFirstAndUnknownTrack()
+    Public Sub ArtistFirstAndUnknownTrack()
         Dim s() As String = screens(run(newGame("[general]" & vbLf & "bArtistFirst=1"), "wait 2000;hold R 700;screen;press Left;press NumPad0;screen"))
         Assert.Contains("The Big Band - Loud Song", s(0))
         Assert.Contains("radio on JAZZ_NATION 302", s(1))
@@ -114,7 +114,7 @@ Public Class JobsTests
     End Sub
 
     <Fact>
-    Public Sub J9_MenuWrapsTogglesSavesAndCloses()
+    Public Sub MenuWrapsTogglesSavesAndCloses()
         Dim dir As String = newGame()
         Dim s() As String = screens(run(dir, "wait 1500;console wdradio;press Up;screen;press Down;press Down;screen;press Enter;press Up;press Up;press Up;press Up;screen;" &
                                         "press Enter;screen;press Back;screen;console mods 1;screen;console mods close;screen"))
@@ -130,7 +130,7 @@ Public Class JobsTests
     End Sub
 
     <Fact>
-    Public Sub J10_MoveTheHudAndKeepItForTheNextStart()
+    Public Sub MoveTheHudAndKeepItForTheNextStart()
         Dim dir As String = newGame()
         Dim pick As String = "wait 1500;console wdradio;press Down;press Down;press Down;press Down;press Down;"
         Dim s() As String = screens(run(dir, pick & "hold NumPad6 100;screen;hold ControlKey+NumPad8 50;screen"))
@@ -147,7 +147,7 @@ Public Class JobsTests
     End Sub
 
     <Fact>
-    Public Sub J11_CustomControlsReplaceTheDefaultsAndBadValuesFallBack()
+    Public Sub CustomControlsReplaceTheDefaultsAndBadValuesFallBack()
         ' The INI rules too: a present value is read, a bad one gives the default and stays, a
         ' missing name is written into its own section, a missing section is added, other lines stay.
         Dim dir As String = newGame(String.Join(vbLf, {"[hotkeys]", "hkHoldToggleRadio=T", "hkSkipTrack=Nonsense", "; kept note", "",
@@ -168,7 +168,7 @@ Public Class JobsTests
     End Sub
 
     <Fact>
-    Public Sub J12_MenuByPad()
+    Public Sub MenuByPad()
         Dim s() As String = screens(run(newGame(), "wait 1500;console wdradio;pad 9;screen;pad 16;screen;pad 8;pad 8;screen;pad 16;screen"))
         Assert.Contains("> Turn radio on/off", s(0))
         Assert.Contains("radio on", s(1))
